@@ -82,6 +82,7 @@ Module modMain
             Do While Not EOF(intFile)
                 'Read/Parse next line
                 strTemp = LineInput(intFile)
+                If strTemp = "" Then Continue Do
                 strTemp = Left(strTemp, Len(strTemp) - 1)
                 strTemp = Right(strTemp, Len(strTemp) - 1)
                 vaParsed = Split(strTemp, "=")
